@@ -47,7 +47,7 @@ Module Module1
             Environment.Exit(1)
         End If
 
-        If UBound(Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)) > 1 Then
+        If UBound(Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName)) > 0 Then
             Log("Процесс уже запущен. Выход")
             Environment.Exit(1)
         End If
