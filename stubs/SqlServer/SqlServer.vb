@@ -23,6 +23,7 @@ Module SqlServer
     End Sub
 
     Sub Serve(Client As TcpClient)
+        Client.NoDelay = True
         Dim Stream = Client.GetStream(), Catalog = "", Db As SqliteConnection = Nothing
         Try
             Do
