@@ -54,13 +54,13 @@ Module SqlServer
                     Case &H3 ' RPC sp_executesql: the SQL, its declarations, then the values
                         Dim r As New BinaryReader(New MemoryStream(Body))
                         r.ReadBytes(r.ReadInt32() - 4 + 6)
-                        Dim Values As New Dictionary(Of String, Object), Text = ""
-                        For k = 0 To Integer.MaxValue
-                            If r.BaseStream.Position = Body.Length Then Exit For
+                        Dim Values As New Dictionary(Of String, Object), Text = "", k = 0
+                        While r.BaseStream.Position < Body.Length
                             Dim Name = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2)), Status = r.ReadByte(), Value = ReadValue(r)
                             If (Status And 2) <> 0 Then Value = DBNull.Value
                             If k = 0 Then Text = Value Else If k > 1 Then Values(Name) = Value
-                        Next
+                            k += 1
+                        End While
                         Execute(Db, Catalog, Text, Values, w)
                 End Select
                 Send(Stream, Reply.ToArray)
