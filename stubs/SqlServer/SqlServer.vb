@@ -159,8 +159,9 @@ Module SqlServer
                     SyncLock Updates
                         For Each Update In Updates
                             Dim Row As New SqliteCommand("INSERT INTO sys.dm_db_index_usage_stats VALUES (@d, @o, @t)", Db)
-                            Row.Parameters.AddWithValue("@d", Update.Key.Split("|"c)(0))
-                            Row.Parameters.AddWithValue("@o", Update.Key.Split("|"c)(1))
+                            Dim CatalogAndTable = Update.Key.Split("|"c)
+                            Row.Parameters.AddWithValue("@d", CatalogAndTable(0))
+                            Row.Parameters.AddWithValue("@o", CatalogAndTable(1))
                             Row.Parameters.AddWithValue("@t", Update.Value)
                             Row.ExecuteNonQuery()
                         Next
