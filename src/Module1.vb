@@ -145,7 +145,8 @@ L0:
         System.Console.WriteLine(Now & " " & Err.Source & " " & Err.Description & " " & Err.Number)
 
         ' Resume clears the error state. The cleanup then runs under Resume Next, so a recordset
-        ' that never opened does not stop the exit with code 1.
+        ' that never opened does not stop the exit with code 1. The flag is deleted, so the next run
+        ' is not skipped as up to date.
         Resume L1
 L1:
         On Error Resume Next
@@ -154,6 +155,7 @@ L1:
             Console.WriteLine(CStr(Now) & oError.Source & " " & oError.Description & " " & oError.Number)
         Next oError
         ServerConnection.Close()
+        System.IO.File.Delete(FullFlagFileName)
         oRecordsetWrite = Nothing
         oRecordsetRead = Nothing
         oCommand = Nothing

@@ -182,9 +182,14 @@ Public Class SynPriceTests
         Assert.Equal(3, Run(Ini("x").Replace("Initial Catalog=xc;", "")).Code)
     End Sub
 
-    <Fact> Sub DatabaseErrorIsPrinted()
+    <Fact> Sub DatabaseErrorIsPrintedAndRetried()
+        Exec("errc", File.ReadAllText(ServerFixture.Root & "sql/price.sql"))
+        Item("errc", 1, "S1")
         Dim r = Run(Ini("err"))
         Assert.Equal(1, r.Code)
         Assert.Contains("no such table: price", r.Output)
+        Exec("errl", File.ReadAllText(ServerFixture.Root & "sql/price.sql"))
+        Assert.Equal(0, Run(Ini("err")).Code)
+        Assert.Equal(Central("err"), Rows("errl", "price"))
     End Sub
 End Class
