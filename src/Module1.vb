@@ -37,7 +37,7 @@ Module Module1
         ' An absolute path is needed because GetPrivateProfileString looks in the Windows
         ' directory for a bare file name.
         Dim FILE_NAME As String = System.IO.Directory.GetCurrentDirectory() & "\Cashier.ini"
-        Dim SprogrammSection As String = System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        Dim ProgramSection As String = System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         Dim TempInt
         On Error GoTo L0
 
@@ -77,12 +77,12 @@ Module Module1
             Environment.Exit(1)
         End If
 
-        GetPrivateProfileString(SprogrammSection, "enable", "yes", sb, sb.Capacity, FILE_NAME)
+        GetPrivateProfileString(ProgramSection, "enable", "yes", sb, sb.Capacity, FILE_NAME)
         ' Only the exact value "no" disables the job; a missing key defaults to "yes".
         If sb.ToString = "no" Then
             Environment.Exit(1)
         End If
-        GetPrivateProfileString(SprogrammSection, "enablelog", "no", sb, sb.Capacity, FILE_NAME)
+        GetPrivateProfileString(ProgramSection, "enablelog", "no", sb, sb.Capacity, FILE_NAME)
         If sb.ToString = "yes" Then
             LOG_ENABLE = True
         End If
@@ -97,8 +97,8 @@ Module Module1
             LOG_FILENAME = LOG_PATH & LOG_FILENAME
         End If
 
-        If GetPrivateProfileString(SprogrammSection, "ConnectionString", "", sb, sb.Capacity, FILE_NAME) = 0 Then
-            Log("Нет параметра ConnectionString в секции [" & SprogrammSection & "]")
+        If GetPrivateProfileString(ProgramSection, "ConnectionString", "", sb, sb.Capacity, FILE_NAME) = 0 Then
+            Log("Нет параметра ConnectionString в секции [" & ProgramSection & "]")
             Environment.Exit(2)
         End If
         ServerConnectionString = sb.ToString
@@ -168,11 +168,11 @@ L1:
     ''' (0, 2500] and (2500, 5000], so the halves never overlap.
     ''' </summary>
     Sub SynPriceRange(ByVal BeginId As Decimal, ByVal EndId As Decimal)
-        Dim LocalCount As Decimal
-        Dim CentralCount As Decimal
-        LocalCount = GetLocalCount(BeginId, EndId)
-        CentralCount = GetCentralCount(BeginId, EndId)
-        If LocalCount <> CentralCount Then
+        Dim LocalIdSum As Decimal
+        Dim CentralIdSum As Decimal
+        LocalIdSum = GetLocalIdSum(BeginId, EndId)
+        CentralIdSum = GetCentralIdSum(BeginId, EndId)
+        If LocalIdSum <> CentralIdSum Then
             If EndId - BeginId > 1000 Then
                 SynPriceRange(BeginId, Math.Floor((BeginId + EndId) / 2))
                 SynPriceRange(Math.Floor((BeginId + EndId) / 2), (EndId))
@@ -298,30 +298,30 @@ L1:
         oRecordsetRead.Close()
     End Function
 
-    Function GetLocalCount(ByVal BeginId As Decimal, ByVal EndId As Decimal) As Decimal
+    Function GetLocalIdSum(ByVal BeginId As Decimal, ByVal EndId As Decimal) As Decimal
         oRecordsetRead.ActiveConnection = LocalConnectionString
         oRecordsetRead.Source = "select sum(Id) from price with (nolock) where [Sklad] = 0x" & Sklad & " and [Id] >" & BeginId & " and [Id] <= " & EndId
         oRecordsetRead.Open()
         If IsDBNull(oRecordsetRead.Fields(0).Value) Then
-            GetLocalCount = 0
+            GetLocalIdSum = 0
         Else
-            GetLocalCount = oRecordsetRead.Fields(0).Value
+            GetLocalIdSum = oRecordsetRead.Fields(0).Value
         End If
         oRecordsetRead.Close()
     End Function
 
-    Function GetCentralCount(ByVal BeginId As Decimal, ByVal EndId As Decimal) As Decimal
+    Function GetCentralIdSum(ByVal BeginId As Decimal, ByVal EndId As Decimal) As Decimal
         ServerCommand.CommandText = "select sum(Id) from price with (nolock) where [Sklad] = 0x" & Sklad & " and [Id] >" & BeginId & " and [Id] <= " & EndId
         ServerDataReader = ServerCommand.ExecuteReader
         If ServerDataReader.Read Then
             If IsDBNull(ServerDataReader(0)) Then
-                GetCentralCount = 0
+                GetCentralIdSum = 0
             Else
-                GetCentralCount = CDec(ServerDataReader(0))
+                GetCentralIdSum = CDec(ServerDataReader(0))
             End If
 
         Else
-            GetCentralCount = 0
+            GetCentralIdSum = 0
         End If
         ServerDataReader.Close()
     End Function
@@ -332,9 +332,9 @@ L1:
     ''' the run goes on.
     ''' </summary>
     Function CheckUpdateTable() As Boolean
-        Dim ConnectionInfo As String = ""
-        Dim NeedUpdatePrice As Boolean
-        Dim DbNAme As String = ""
+        Dim SavedMaxDate As String = ""
+        Dim PriceUnchanged As Boolean
+        Dim DbName As String = ""
         ' \w+ stops at the first character that is not a letter, digit or underscore, so only that
         ' leading part of the catalog name is passed to DB_ID.
         Dim Pattern As String = "Initial\s+Catalog\s*=\s*(\w+);*"
@@ -344,34 +344,34 @@ L1:
             Environment.Exit(3)
         End If
         If System.IO.File.Exists(FullFlagFileName) Then
-            ConnectionInfo = System.IO.File.ReadAllText(FullFlagFileName)
+            SavedMaxDate = System.IO.File.ReadAllText(FullFlagFileName)
         Else
-            NeedUpdatePrice = False
+            PriceUnchanged = False
         End If
 
-        DbNAme = matches(0).Groups(1).Value
+        DbName = matches(0).Groups(1).Value
 
-        Console.WriteLine("Database: " & DbNAme)
+        Console.WriteLine("Database: " & DbName)
         ' last_user_update is kept only in server memory, so it can be absent; ISNULL then falls
         ' back to today's date at midnight, which still gives a stable value to compare within one
         ' day.
-        ServerCommand.CommandText = "SELECT ISNULL(MAX(last_user_update),CONVERT(date,CURRENT_TIMESTAMP)) FROM sys.dm_db_index_usage_stats WHERE database_id = DB_ID( '" & DbNAme & "') AND OBJECT_ID = OBJECT_ID('Price')"
+        ServerCommand.CommandText = "SELECT ISNULL(MAX(last_user_update),CONVERT(date,CURRENT_TIMESTAMP)) FROM sys.dm_db_index_usage_stats WHERE database_id = DB_ID( '" & DbName & "') AND OBJECT_ID = OBJECT_ID('Price')"
         ServerDataReader = ServerCommand.ExecuteReader
 
         If ServerDataReader.HasRows Then
             ServerDataReader.Read()
             MaxDate = ServerDataReader(0)
         End If
-        If ConnectionInfo = "" Then
-            NeedUpdatePrice = False
-        ElseIf MaxDate.ToString("yyyy-MM-dd HH:mm:ss") <> ConnectionInfo Then
-            NeedUpdatePrice = False
+        If SavedMaxDate = "" Then
+            PriceUnchanged = False
+        ElseIf MaxDate.ToString("yyyy-MM-dd HH:mm:ss") <> SavedMaxDate Then
+            PriceUnchanged = False
         Else
-            NeedUpdatePrice = True
+            PriceUnchanged = True
         End If
-        If Not NeedUpdatePrice Then System.IO.File.WriteAllText(FullFlagFileName, MaxDate.ToString("yyyy-MM-dd HH:mm:ss"))
+        If Not PriceUnchanged Then System.IO.File.WriteAllText(FullFlagFileName, MaxDate.ToString("yyyy-MM-dd HH:mm:ss"))
         ServerDataReader.Close()
-        Return NeedUpdatePrice
+        Return PriceUnchanged
     End Function
 
     Public Sub Log(ByVal logMessage As String)
