@@ -38,7 +38,6 @@ Module Module1
         ' directory for a bare file name.
         Dim FILE_NAME As String = System.IO.Directory.GetCurrentDirectory() & "\Cashier.ini"
         Dim ProgramSection As String = System.IO.Path.GetFileName(System.Reflection.Assembly.GetExecutingAssembly().Location)
-        Dim TempInt
         On Error GoTo L0
 
         If Not File.Exists("cashier.ini") Then
@@ -61,7 +60,6 @@ Module Module1
         sb = New StringBuilder(500)
 
 
-        TempInt = GetPrivateProfileString("General", "Sklad", "", sb, sb.Capacity, FILE_NAME)
         ' The return value is the number of characters copied, so anything but 32 is rejected
         ' before the hex check.
         If GetPrivateProfileString("General", "Sklad", "", sb, sb.Capacity, FILE_NAME) <> 32 Then
@@ -102,8 +100,7 @@ Module Module1
             Environment.Exit(2)
         End If
         ServerConnectionString = sb.ToString
-        TempInt = GetPrivateProfileString("SQLServer", "LocalConnectionString", "", sb, sb.Capacity, FILE_NAME)
-        If TempInt = 0 Then
+        If GetPrivateProfileString("SQLServer", "LocalConnectionString", "", sb, sb.Capacity, FILE_NAME) = 0 Then
             Environment.Exit(2)
         End If
         LocalConnectionString = sb.ToString
@@ -152,7 +149,7 @@ L1:
         On Error Resume Next
         Errors = oRecordsetRead.ActiveConnection.Errors
         For Each oError In Errors
-            Console.WriteLine(CStr(Now) & oError.Source & " " & oError.Description & " " & oError.Number)
+            Console.WriteLine(Now & oError.Source & " " & oError.Description & " " & oError.Number)
         Next oError
         ServerConnection.Close()
         System.IO.File.Delete(FullFlagFileName)
@@ -175,7 +172,7 @@ L1:
         If LocalIdSum <> CentralIdSum Then
             If EndId - BeginId > 1000 Then
                 SynPriceRange(BeginId, Math.Floor((BeginId + EndId) / 2))
-                SynPriceRange(Math.Floor((BeginId + EndId) / 2), (EndId))
+                SynPriceRange(Math.Floor((BeginId + EndId) / 2), EndId)
             Else
                 ServerCommand.CommandText = "select Id,IDNom, " & _
                                             "CAST(ScanCode As char(12)) AS ScanCode, " & _
